@@ -18,7 +18,7 @@ Public Module Utils
         Return System.Text.RegularExpressions.Regex.Replace(str.ToUpper, pattern, "-")
     End Function
     Public Function NormalizeStrMAN2(ByVal str As String) As String
-        Dim pattern As String = "[^A-Z0-9\-\.\/\+\*\_]"
+        Dim pattern As String = "[^A-Z0-9\-\.\/\+\*_]"
         Return System.Text.RegularExpressions.Regex.Replace(str.ToUpper, pattern, "-")
     End Function
 

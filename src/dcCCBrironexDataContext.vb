@@ -2,6 +2,8 @@ Imports System.Data
 Imports System.Data.Linq
 Imports System.Data.Linq.Mapping
 
+Namespace DataAccess
+
 ''' <summary>
 ''' LINQ to SQL takes the database name "Detail" from this attribute, for example when the database
 ''' is created from the mapping.
@@ -245,3 +247,5 @@ Public Class dcCCBrironexDataContext
 		Return CType(result.ReturnValue,Integer)
 	End Function
     End Class
+
+End Namespace
