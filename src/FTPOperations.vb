@@ -160,7 +160,7 @@ Public Class FTPOperations
                 Return True
 
             Catch ex As Exception
-                result = String.Format("{0}: [ERROR] {1} - Erreur lors du déplacement du fichier: {2}", Now, SourceFTPFilename, ex)
+                result = result & String.Format("{0}: [ERROR] {1} - Erreur lors du déplacement du fichier: {2}", Now, SourceFTPFilename, ex) & vbCrLf
                 Return False
             Finally
                 If conn.IsConnected Then
