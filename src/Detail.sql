@@ -1,6 +1,7 @@
 -- The database "Detail" of the back office, as PostgreSQL: the tables that the LINQ to SQL
 -- classes map, the tables that the procedures write, and the procedures that
--- dcCCBrironexDataContext calls (as functions: an OUTPUT parameter is an INOUT one).
+-- dcCCBrironexDataContext calls (as functions: an OUTPUT parameter is an INOUT one; text is cut to
+-- the length of the procedure's parameter, as SQL Server does).
 CREATE SCHEMA dbo;
 
 CREATE TABLE dbo.Version (nom varchar(40) PRIMARY KEY, version text NOT NULL);
@@ -70,7 +71,7 @@ CREATE FUNCTION dbo.LogOperation(idMag integer, lieu integer, operation text, mo
     idInterne integer, typeOp integer, nomLieu text, modifStock boolean, modifStat boolean) RETURNS integer AS $$
 BEGIN
     INSERT INTO dbo.Operation (idMag, lieu, operation, montant, qtt, idInterne, typeOp, nomLieu, modifStock, modifStat)
-    VALUES (idMag, lieu, operation, montant, qtt, idInterne, typeOp, nomLieu, modifStock, modifStat);
+    VALUES (idMag, lieu, operation::varchar(256), montant, qtt, idInterne, typeOp, nomLieu::varchar(50), modifStock, modifStat);
     RETURN 0;
 END $$ LANGUAGE plpgsql;
 
@@ -80,7 +81,7 @@ CREATE FUNCTION dbo.AddBL(type smallint, idMag integer, idFourn integer, numero 
 #variable_conflict use_variable
 BEGIN
     INSERT INTO dbo.LivraisonRetour AS l (type, idMag, idFourn, numero, dateLivr, pointe, idFact, idCom, totAtypique, remise, comRetro, obs, tempo)
-    VALUES (type, idMag, idFourn, numero, dateLivr, pointe, idFact, idCom, totAtypique, remise, comRetro, obs, tempo)
+    VALUES (type, idMag, idFourn, numero::varchar(10), dateLivr::varchar(10), pointe, idFact, idCom, totAtypique, remise, comRetro, obs::varchar(300), tempo)
     RETURNING l.id INTO id;
 END $$ LANGUAGE plpgsql;
 
@@ -88,7 +89,7 @@ CREATE FUNCTION dbo.AddLigneLivr(idLivr integer, idArt bigint, qte numeric, PA n
     lot text, dateLimite text) RETURNS integer AS $$
 BEGIN
     INSERT INTO dbo.LigneLivr (idLivr, idArt, quantite, prixAchat, prixVente, prixAchatExp, lot, dateLimite)
-    VALUES (idLivr, idArt, qte, PA, PV, PAExp, lot, dateLimite);
+    VALUES (idLivr, idArt, qte, PA, PV, PAExp, lot::varchar(50), dateLimite::char(10));
     RETURN 0;
 END $$ LANGUAGE plpgsql;
 
@@ -148,7 +149,7 @@ END $$ LANGUAGE plpgsql;
 CREATE FUNCTION dbo.InventLogCreate(idMag integer, dateOp timestamp, "desc" text, INOUT id integer) AS $$
 #variable_conflict use_variable
 BEGIN
-    INSERT INTO dbo.InventLog AS i (idMag, dateOp, "desc") VALUES (idMag, dateOp, "desc") RETURNING i.id INTO id;
+    INSERT INTO dbo.InventLog AS i (idMag, dateOp, "desc") VALUES (idMag, dateOp, "desc"::varchar(50)) RETURNING i.id INTO id;
 END $$ LANGUAGE plpgsql;
 
 -- The stock loses ecart (theoretical - real), and the inventory keeps the line.
@@ -156,7 +157,7 @@ CREATE FUNCTION dbo.InventUpdateStock(idMag integer, idArt bigint, ecart numeric
 #variable_conflict use_variable
 BEGIN
     INSERT INTO dbo.StockMag AS s (idMag, idArt, quantite) VALUES (idMag, idArt, -ecart)
-    ON CONFLICT (idMag, idArt) DO UPDATE SET quantite = s.quantite - ecart;
+    ON CONFLICT ON CONSTRAINT stockmag_pkey DO UPDATE SET quantite = s.quantite - ecart;
     INSERT INTO dbo.InventLigne (idLog, idMag, idArt, ecart) VALUES (idLog, idMag, idArt, ecart);
     RETURN 0;
 END $$ LANGUAGE plpgsql;
@@ -188,5 +189,5 @@ CREATE FUNCTION dbo.GetNumBon(type smallint, idSrc integer, idDest integer, INOU
 #variable_conflict use_variable
 BEGIN
     INSERT INTO dbo.NumBon AS n (type, idSrc, idDest, num) VALUES (type, idSrc, idDest, 1)
-    ON CONFLICT (type, idSrc, idDest) DO UPDATE SET num = n.num + 1 RETURNING n.num INTO num;
+    ON CONFLICT ON CONSTRAINT numbon_pkey DO UPDATE SET num = n.num + 1 RETURNING n.num INTO num;
 END $$ LANGUAGE plpgsql;
