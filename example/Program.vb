@@ -14,6 +14,7 @@ Module Program
             .FTPPort = CInt(settings("FTPPort")),
             .FTPUser = settings("FTPUser"),
             .FTPPassword = settings("FTPPassword"),
+            .FTPKnownHostsFile = settings("FTPKnownHostsFile"),
             .FTPDownloadDirectory = settings("FTPDownloadDirectory"),
             .IdDepotInternet = CInt(settings("IdDepotInternet")),
             .IdDepotMagasins = CInt(settings("IdDepotMagasins"))}

@@ -74,7 +74,7 @@ Public Class BrironexImport
 
         Dim remotePath = String.Format("{0}/{1}", def.gConfig.FTPDownloadDirectory, nameDepot)
 
-        If ftpOperations.DownloadFiles(localDir, remotePath, " * .txt", log) Then
+        If ftpOperations.DownloadFiles(localDir, remotePath, "*.txt", log) Then
             ' Fichier importés, on traite ...
             Dim files = Directory.GetFiles(localDir)
 

@@ -20,7 +20,8 @@ Public Class FTPOperations
             conn.LicenseOwner = "YOUR_LICENSE_OWNER"
             conn.LicenseKey = "YOUR_LICENSE_KEY"
             conn.Protocol = FileTransferProtocol.SFTP
-            conn.ServerValidation = SecureFTPServerValidationType.None
+            conn.ServerValidation = SecureFTPServerValidationType.Automatic
+            conn.KnownHosts.KnownHostsFile = def.gConfig.FTPKnownHostsFile
             conn.ServerAddress = def.gConfig.FTPServer
             conn.ServerPort = def.gConfig.FTPPort
             conn.UserName = def.gConfig.FTPUser
@@ -34,11 +35,11 @@ Public Class FTPOperations
 
                 For Each fullFileName As String In fileList
 
+                    filename = Path.GetFileName(fullFileName)
+
                     If Not File.Exists(fullFileName) Then
                         Throw New FileNotFoundException(String.Format("File {0} does not exist", fullFileName))
                     End If
-
-                    filename = Path.GetFileName(fullFileName)
                     Dim remoteFile As String = String.Format("{0}/{1}", FTPDir, filename)
 
                     If conn.Exists(remoteFile) Then
@@ -73,7 +74,8 @@ Public Class FTPOperations
             conn.LicenseOwner = "YOUR_LICENSE_OWNER"
             conn.LicenseKey = "YOUR_LICENSE_KEY"
             conn.Protocol = FileTransferProtocol.SFTP
-            conn.ServerValidation = SecureFTPServerValidationType.None
+            conn.ServerValidation = SecureFTPServerValidationType.Automatic
+            conn.KnownHosts.KnownHostsFile = def.gConfig.FTPKnownHostsFile
             conn.ServerAddress = def.gConfig.FTPServer
             conn.ServerPort = def.gConfig.FTPPort
             conn.UserName = def.gConfig.FTPUser
@@ -85,7 +87,7 @@ Public Class FTPOperations
 
                 Dim countBefore As Integer = Directory.EnumerateFiles(localDir).Count
 
-                conn.DownloadMultiple(localDir, FTPDir, "*.txt", False)
+                conn.DownloadMultiple(localDir, FTPDir, FTPWildcard, False)
 
                 Dim countAfter As Integer = Directory.EnumerateFiles(localDir).Count
                 result = result & String.Format("{0}: {1} fichier(s) reçu", Now, countAfter - countBefore) & vbCrLf & vbCrLf
@@ -113,7 +115,8 @@ Public Class FTPOperations
             conn.LicenseOwner = "YOUR_LICENSE_OWNER"
             conn.LicenseKey = "YOUR_LICENSE_KEY"
             conn.Protocol = FileTransferProtocol.SFTP
-            conn.ServerValidation = SecureFTPServerValidationType.None
+            conn.ServerValidation = SecureFTPServerValidationType.Automatic
+            conn.KnownHosts.KnownHostsFile = def.gConfig.FTPKnownHostsFile
             conn.ServerAddress = def.gConfig.FTPServer
             conn.ServerPort = def.gConfig.FTPPort
             conn.UserName = def.gConfig.FTPUser
@@ -147,7 +150,8 @@ Public Class FTPOperations
             conn.LicenseOwner = "YOUR_LICENSE_OWNER"
             conn.LicenseKey = "YOUR_LICENSE_KEY"
             conn.Protocol = FileTransferProtocol.SFTP
-            conn.ServerValidation = SecureFTPServerValidationType.None
+            conn.ServerValidation = SecureFTPServerValidationType.Automatic
+            conn.KnownHosts.KnownHostsFile = def.gConfig.FTPKnownHostsFile
             conn.ServerAddress = def.gConfig.FTPServer
             conn.ServerPort = def.gConfig.FTPPort
             conn.UserName = def.gConfig.FTPUser

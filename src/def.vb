@@ -11,6 +11,7 @@ Public Class Config
     Public Property FTPPort As Integer
     Public Property FTPUser As String
     Public Property FTPPassword As String
+    Public Property FTPKnownHostsFile As String
     Public Property FTPDownloadDirectory As String
     Public Property IdDepotInternet As Integer
     Public Property IdDepotMagasins As Integer

@@ -36,13 +36,15 @@ nohup dotnet stubs/TdsServer/bin/Debug/net10.0/TdsServer.dll 14330 "Host=127.0.0
 echo $! >$run/tds.pid
 wait_port 14330
 
-# SFTP: sshd on 127.0.0.1:2222, user brironex (password brironex), depot folders under /srv/brironex
+# SFTP: sshd on 127.0.0.1:2222, user brironex (password brironex), depot folders under /srv/brironex,
+# its host key in $run/ssh/known_hosts for the clients
 id brironex >/dev/null 2>&1 || useradd -m brironex
 echo "brironex:brironex" | chpasswd
 for d in B2B/Archives B2B/Erreurs B2C/Archives B2C/Erreurs Logs/Success; do mkdir -p /srv/brironex/$d; done
 chown -R brironex /srv/brironex
 mkdir -p /run/sshd $run/ssh
 ssh-keygen -q -t ed25519 -N "" -f $run/ssh/host_key
+echo "[127.0.0.1]:2222 $(cut -d" " -f1,2 $run/ssh/host_key.pub)" >$run/ssh/known_hosts
 cat >$run/ssh/sshd_config <<CONF
 ListenAddress 127.0.0.1
 Port 2222

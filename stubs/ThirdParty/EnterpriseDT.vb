@@ -1,5 +1,7 @@
 ' Stand-in for EnterpriseDT's edtFTPnet/PRO (commercial, can't be had here): the members of
 ' SecureFTPConnection that FTPOperations calls, SFTP only, handing on to SSH.NET's SftpClient.
+' With ServerValidation Automatic, the server's host key must stand in KnownHosts.KnownHostsFile
+' (OpenSSH known_hosts format, host names not hashed), else Connect fails.
 ' LicenseOwner and LicenseKey are plain properties: no key is checked or made.
 Imports System.IO
 Imports Renci.SshNet
@@ -12,7 +14,24 @@ Namespace EnterpriseDT.Net.Ftp
 
     Public Enum SecureFTPServerValidationType
         None
+        Automatic
     End Enum
+
+    Public Class KnownHostsManager
+        Public Property KnownHostsFile As String
+
+        ''' <summary>True when a line of KnownHostsFile names host (as [host]:port off port 22) with this key.</summary>
+        Public Function IsKnown(ByVal host As String, ByVal port As Integer, ByVal hostKey As Byte()) As Boolean
+            If String.IsNullOrEmpty(KnownHostsFile) OrElse Not File.Exists(KnownHostsFile) Then Return False
+            Dim name = If(port = 22, host, $"[{host}]:{port}")
+            Dim key = Convert.ToBase64String(hostKey)
+            For Each line In File.ReadLines(KnownHostsFile)
+                Dim fields = line.Split({" "c, vbTab}, StringSplitOptions.RemoveEmptyEntries)
+                If fields.Length >= 3 AndAlso fields(0).Split(","c).Contains(name) AndAlso fields(2) = key Then Return True
+            Next
+            Return False
+        End Function
+    End Class
 
     Public Class SecureFTPConnection
         Implements IDisposable
@@ -23,6 +42,7 @@ Namespace EnterpriseDT.Net.Ftp
         Public Property LicenseKey As String
         Public Property Protocol As FileTransferProtocol
         Public Property ServerValidation As SecureFTPServerValidationType
+        Public ReadOnly Property KnownHosts As New KnownHostsManager
         Public Property ServerAddress As String
         Public Property ServerPort As Integer = 22
         Public Property UserName As String
@@ -41,6 +61,9 @@ Namespace EnterpriseDT.Net.Ftp
         Public Sub Connect()
             client = New SftpClient(ServerAddress, ServerPort, UserName, Password)
             If Timeout > 0 Then client.ConnectionInfo.Timeout = TimeSpan.FromMilliseconds(Timeout)
+            If ServerValidation = SecureFTPServerValidationType.Automatic Then
+                AddHandler client.HostKeyReceived, Sub(sender, e) e.CanTrust = KnownHosts.IsKnown(ServerAddress, ServerPort, e.HostKey)
+            End If
             client.Connect()
             If Not String.IsNullOrEmpty(ServerDirectory) Then client.ChangeDirectory(ServerDirectory)
         End Sub

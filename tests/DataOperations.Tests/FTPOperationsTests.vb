@@ -35,6 +35,9 @@ Public Class FTPOperationsTests
         Assert.True(FTPOperations.DownloadFiles(local, remote, "*.txt", result))
         Assert.Equal({"x.txt", "y.txt"}, Directory.GetFiles(local).Select(Function(f) Path.GetFileName(f)).OrderBy(Function(f) f))
         Assert.Contains("2 fichier(s) reçu", result)
+        Assert.True(FTPOperations.DownloadFiles(local, remote, "*.csv", result))
+        Assert.True(File.Exists(Path.Combine(local, "z.csv")))
+        Assert.Contains("1 fichier(s) reçu", result)
     End Sub
 
     <Fact>
@@ -54,6 +57,11 @@ Public Class FTPOperationsTests
         Dim result = "avant" & vbCrLf
         Assert.False(FTPOperations.Upload(Path.Combine(local, "absent.txt"), remote, result))
         Assert.False(FTPOperations.Move($"{remote}/absent.txt", $"{remote}/ailleurs.txt", result))
+        Dim knownHosts = def.gConfig.FTPKnownHostsFile
+        def.gConfig.FTPKnownHostsFile = LocalFile("known_hosts", $"[127.0.0.1]:2222 ssh-ed25519 {Convert.ToBase64String(New Byte(50) {})}")
+        Assert.False(FTPOperations.Upload(LocalFile("e.txt", "e"), remote, result))
+        Assert.False(File.Exists($"{remote}/e.txt"))
+        def.gConfig.FTPKnownHostsFile = knownHosts
         def.gConfig.FTPPassword = "faux"
         Assert.False(FTPOperations.Delete("a.txt", remote, result))
         Assert.False(FTPOperations.DownloadFiles(local, remote, "*.txt", result))

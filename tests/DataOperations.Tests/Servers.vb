@@ -12,6 +12,7 @@ Public Module Servers
     Public Sub Configure()
         def.gCxString = "Data Source=127.0.0.1,14330;Initial Catalog=Detail;User ID=detail;Password=detail"
         def.gConfig = New Config With {.FTPServer = "127.0.0.1", .FTPPort = 2222, .FTPUser = "brironex", .FTPPassword = "brironex",
+                                       .FTPKnownHostsFile = "/tmp/dataops/ssh/known_hosts",
                                        .FTPDownloadDirectory = SftpRoot, .IdDepotInternet = DepotInternet, .IdDepotMagasins = DepotMagasins}
     End Sub
 
