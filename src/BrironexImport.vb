@@ -209,7 +209,7 @@ Public Class BrironexImport
                     Dim numCommande As String = champs(7)
                     Dim dateRetro As Date = StrToDate(champs(20))
                     Dim codemagasin As String = slTools.cTools.SubstringBeforeFirst(champs(6), "-")
-                    Dim codemagasingBrironex As String = slTools.cTools.SubstringAfterFirst(champs(6), "-")
+                    Dim codemagasinBrironex As String = slTools.cTools.SubstringAfterFirst(champs(6), "-")
 
                     ' Recherche du BC
                     Dim resCommande = (From x As Commande In cx.Commande
@@ -218,7 +218,7 @@ Public Class BrironexImport
                     ' Exit Try leaves the block before trans.Complete, so the scope rolls back and
                     ' success stays False. The caller then moves the file to Erreurs.
                     If resCommande Is Nothing Then
-                        msg = $"Bon de commande {idBC} de {codemagasingBrironex} introuvable"
+                        msg = $"Bon de commande {idBC} de {codemagasinBrironex} introuvable"
                         AddError(msg)
                         Exit Try ' on termine
                     ElseIf resCommande.idMag <> idCurrentDepot Then
@@ -276,7 +276,7 @@ Public Class BrironexImport
                     cx.AddStockFromBL(blId, False, False, True, True)
                     cx.AddStatAFromBL(blId, False, False, -1)
 
-                    msg = $"Création du bon de livraison de commande N° {numCommande} ({codemagasingBrironex}) du {dateRetro:d}"
+                    msg = $"Création du bon de livraison de commande N° {numCommande} ({codemagasinBrironex}) du {dateRetro:d}"
 
                     cx.LogOperation(idCurrentDepot, 1, msg, montantTotal, nbrArtTotalEnregistres, blId, 1, "Azure", True, True)
                     AddLog(msg & $" ({blId})", "")
@@ -416,14 +416,14 @@ Public Class BrironexImport
                     Dim numCommande As String = champs(7)
                     Dim dateRetro As Date = StrToDate(champs(20))
                     Dim codemagasin As String = slTools.cTools.SubstringBeforeFirst(champs(6), "-")
-                    Dim codemagasingBrironex As String = slTools.cTools.SubstringAfterFirst(champs(6), "-")
+                    Dim codemagasinBrironex As String = slTools.cTools.SubstringAfterFirst(champs(6), "-")
 
                     ' Recherche du BLI
                     Dim resBLI = (From x As LivraisonRetour In cx.LivraisonRetour
                                        Where x.id = idBLI
                                        Select x).FirstOrDefault
                     If resBLI Is Nothing Then
-                        msg = $"Bon de livraison interne {idBLI} de {codemagasingBrironex} vers depot introuvable"
+                        msg = $"Bon de livraison interne {idBLI} de {codemagasinBrironex} vers depot introuvable"
                         AddError(msg)
                         Exit Try
                     ElseIf resBLI.idFourn <> idCurrentDepot Then
@@ -475,7 +475,7 @@ Public Class BrironexImport
                         'le bl a été modifié on rafraichit les statisiques et on log l'operation de modification
                         cx.DeleteStatFromBL(idBLI)
                         cx.AddStatAFromBL(idBLI, True, True, -1)
-                        msg = $"Modification du bon de rétrocession N° {numCommande} ({codemagasingBrironex}) du {dateRetro:d} depuis RcpRet_"
+                        msg = $"Modification du bon de rétrocession N° {numCommande} ({codemagasinBrironex}) du {dateRetro:d} depuis RcpRet_"
                         'on log l'operation de modification
                         cx.LogOperation(codemagasin, 1, msg, 0, 0, idBLI, 1, "Azure", True, True)
                         AddLog(msg & $" ({idBLI})", "")
@@ -484,7 +484,7 @@ Public Class BrironexImport
                     'on cloture le bl
                     cx.ValidateRetro(idBLI)
                     'on log l'operation de pointage
-                    msg = $"Pointage du bon de rétrocession N° {numCommande} ({codemagasingBrironex}) du {dateRetro:d} depuis RcpRet_"
+                    msg = $"Pointage du bon de rétrocession N° {numCommande} ({codemagasinBrironex}) du {dateRetro:d} depuis RcpRet_"
                     'on log l'operation de pointage
                     cx.LogOperation(idCurrentDepot, 1, msg, 0, 0, idBLI, 1, "Azure", True, True)
 
