@@ -47,7 +47,7 @@ Public Class BrironexImport
         ' The log goes to Logs/Success only when every handled file of both depots succeeded.
         ' Otherwise it stays in Logs.
         If globalResultIsSuccess Then ftpDir = String.Format("{0}/Success", ftpDir)
-        ftpOperations.Upload(logpath, ftpDir, msg)
+        FTPOperations.Upload(logpath, ftpDir, msg)
 
         ' On supprime uniquement le dossier tmp si aucun fichier n'y est stocké.
         If Directory.GetFiles(tmpDir, "*.*", SearchOption.AllDirectories).Length = 0 Then
@@ -74,7 +74,7 @@ Public Class BrironexImport
 
         Dim remotePath = String.Format("{0}/{1}", def.gConfig.FTPDownloadDirectory, nameDepot)
 
-        If ftpOperations.DownloadFiles(localDir, remotePath, "*.txt", log) Then
+        If FTPOperations.DownloadFiles(localDir, remotePath, "*.txt", log) Then
             ' Fichier importés, on traite ...
             Dim files = Directory.GetFiles(localDir)
 
@@ -88,9 +88,9 @@ Public Class BrironexImport
                     If lastResultIsSuccess Then
                         ' The remote path is rebuilt from the local file name, so the downloaded
                         ' file must keep its remote name.
-                        ftpOperations.Move($"{remotePath}/{Path.GetFileName(fichier)}", $"{remotePath}/Archives/{Path.GetFileName(fichier)}", log)
+                        FTPOperations.Move($"{remotePath}/{Path.GetFileName(fichier)}", $"{remotePath}/Archives/{Path.GetFileName(fichier)}", log)
                     Else
-                        ftpOperations.Move($"{remotePath}/{Path.GetFileName(fichier)}", $"{remotePath}/Erreurs/{Path.GetFileName(fichier)}", log)
+                        FTPOperations.Move($"{remotePath}/{Path.GetFileName(fichier)}", $"{remotePath}/Erreurs/{Path.GetFileName(fichier)}", log)
                     End If
                 End If
             Next
