@@ -623,7 +623,7 @@ Public Class BrironexImport
                         idArt = CLng(champs(2))
                         ' "S" keeps the quantity positive and any other value makes it negative.
                         ' For example, "S" with 5 gives +5, and any other code with 5 gives -5.
-                        qte = CInt(If(champs(9) = "S", 1, -1) * CInt(champs(10)))
+                        qte = If(champs(9) = "S", 1, -1) * CInt(champs(10))
                         nbrArtTotalEnregistres += qte
                         cx.InventUpdateStock(idCurrentDepot, idArt, qte, inventId)
                     Next
